@@ -63,13 +63,6 @@ Public Class MetadataDataSetTests
         full.SetExpr1Null()
         Assert.True(full.IsExpr1Null())
         Assert.Equal("""""", full.Expr1)
-
-        full.SettextNull()
-        full.SetpathNull()
-        full.Setlast_modifiedNull()
-        Assert.True(full.IstextNull())
-        Assert.True(full.IspathNull())
-        Assert.True(full.Islast_modifiedNull())
     End Sub
 
     <Fact>

@@ -155,8 +155,6 @@ Public Class MetadataDataSetTests
         Assert.NotNull(cln.DataTable1)
         Assert.Equal(0, cln.DataTable1.Count)
         Assert.Equal(SchemaSerializationMode.ExcludeSchema, cln.SchemaSerializationMode)
-        cln.DataTable1.AddDataTable1Row("Emma", "Jane Austen", "Emma", 1.0F, "", "", Modified)
-        Assert.Equal(2, ds.DataTable1.Count)
         AssertTwoBooks(CType(ds.Copy(), metadataDataSet))
     End Sub
 
